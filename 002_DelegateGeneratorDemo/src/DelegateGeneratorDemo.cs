@@ -41,13 +41,16 @@ namespace DelegateGeneratorDemo
         public static extern
         void InvokeCallback();
 
+        // Keeps the generated delegate alive while native code holds its pointer.
+        static MulticastDelegate generatedCallback;
+
         /// <summary>
         /// Overload taking the typed delegate; the call inside resolves to the native import
         /// because CreateDelegate's result is passed as the MulticastDelegate parameter.
         /// </summary>
         public static void SetCallback(CallbackDelegate callback)
         {
-            SetCallback( DelegateGenerator.CreateDelegate( (Delegate)callback ) );
+            SetCallback( generatedCallback = DelegateGenerator.CreateDelegate( (Delegate)callback ) );
         }
 
         [STAThread]

@@ -8,10 +8,21 @@ using Xunit;
 
 public class DelegateGeneratorDemoTests
 {
+    /// <summary>Collects garbage at each line, while native code holds the registered callback.</summary>
+    class CollectingWriter : StringWriter
+    {
+        public override void WriteLine( string value )
+        {
+            GC.Collect();
+            GC.WaitForPendingFinalizers();
+            base.WriteLine( value );
+        }
+    }
+
     [Fact]
     public void MainPrintsTenCallbacksForEachDelegate()
     {
-        var output = new StringWriter();
+        var output = new CollectingWriter();
         TextWriter original = Console.Out;
         Console.SetOut( output );
         try {
