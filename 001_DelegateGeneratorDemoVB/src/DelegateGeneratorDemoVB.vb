@@ -15,8 +15,12 @@ Module DelegateGeneratorDemoVB
     Public Sub InvokeCallback()
     End Sub
 
+    ' Keeps the generated delegate alive while native code holds its pointer.
+    Private generatedCallback As MulticastDelegate
+
     Sub SetCallback(ByVal callback As CallbackDelegate)
-        SetCallback(App.Runtime.InteropServices.DelegateGenerator.CreateDelegate(callback))
+        generatedCallback = App.Runtime.InteropServices.DelegateGenerator.CreateDelegate(callback)
+        SetCallback(generatedCallback)
     End Sub
 
     Sub Main()

@@ -4,9 +4,20 @@ Imports Xunit
 
 Public Class DelegateGeneratorDemoVBTests
 
+    ''' <summary>Collects garbage at each line, while native code holds the registered callback.</summary>
+    Private Class CollectingWriter
+        Inherits StringWriter
+
+        Public Overrides Sub WriteLine(ByVal value As String)
+            GC.Collect()
+            GC.WaitForPendingFinalizers()
+            MyBase.WriteLine(value)
+        End Sub
+    End Class
+
     <Fact>
     Public Sub MainPrintsTenCallbacksForEachDelegate()
-        Dim output As New StringWriter()
+        Dim output As New CollectingWriter()
         Dim original As TextWriter = System.Console.Out
         System.Console.SetOut(output)
         Try
