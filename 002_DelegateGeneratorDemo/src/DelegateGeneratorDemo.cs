@@ -50,7 +50,7 @@ namespace DelegateGeneratorDemo
         /// </summary>
         public static void SetCallback(CallbackDelegate callback)
         {
-            SetCallback( generatedCallback = DelegateGenerator.CreateDelegate( (Delegate)callback ) );
+            SetCallback( generatedCallback = DelegateGenerator.CreateDelegate( callback ) );
         }
 
         [STAThread]
