@@ -11,8 +11,8 @@ using cstr=System.String;
 using pcstr=System.IntPtr;
 
 using pi8=System.IntPtr;
-using i8=System.Byte;
-using u8=System.SByte;
+using i8=System.SByte;
+using u8=System.Byte;
 using i16=System.Int16;
 using u16=System.UInt16;
 using i32=System.Int32;
